@@ -34,7 +34,7 @@ Partial Public Class MainWindow
 
         ' Set after the single-instance check. From here on, numbers formatted or parsed on the UI
         ' thread use "." as the decimal separator, whatever the system settings are.
-        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
         JobsGrid.ItemsSource = Jobs
         ' The grid always starts with one empty row to fill in.
         Jobs.Add(New ConversionJob())

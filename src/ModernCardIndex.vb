@@ -125,7 +125,7 @@ Public Class ModernCardIndex
             Dim chunk(IoChunk - 1) As Byte
             Array.Copy(_raw, offset, chunk, 0, IoChunk)
             Dim writeResult = writer.WriteSectors(offset, chunk, IoChunk)
-            If Not writeResult.Success Then
+            If Not writeResult.Ok Then
                 Return writeResult
             End If
         Next
@@ -480,6 +480,13 @@ Public Class ModernCardIndex
                 End If
                 ' Any type other than 1 and 64 shows as BMP.
                 Return If(MediaType = ModernCardIndex.MediaTypeRgb, "RGB", "BMP")
+            End Get
+        End Property
+
+        ''' <summary>The name the card index lists: the alias, or the original name where the alias is blank.</summary>
+        Public ReadOnly Property ListedName As String
+            Get
+                Return If(String.IsNullOrWhiteSpace(Alias_), OriginalName, Alias_)
             End Get
         End Property
 

@@ -80,7 +80,7 @@ Public Class RawDiskWriter
     Private _handle As IntPtr = New IntPtr(INVALID_HANDLE_VALUE)
     Private _volumeLocked As Boolean
 
-    Public Function Open(driveLetter As String) As (Success As Boolean, ErrorText As String)
+    Public Function Open(driveLetter As String) As (Ok As Boolean, ErrorText As String)
         ' "E", "E:" and "E:\" all become \\.\E:, the volume device path.
         Dim path = "\\.\" & driveLetter.TrimEnd("\"c, ":"c) & ":"
         _handle = CreateFile(path, GENERIC_READ Or GENERIC_WRITE,
@@ -118,7 +118,7 @@ Public Class RawDiskWriter
     End Function
 
     ''' <summary>Writes length bytes starting at startByte. Both must be 512-aligned.</summary>
-    Public Function WriteSectors(startByte As Long, data As Byte(), length As Integer) As (Success As Boolean, ErrorText As String)
+    Public Function WriteSectors(startByte As Long, data As Byte(), length As Integer) As (Ok As Boolean, ErrorText As String)
         ' Checked before seeking, so a misaligned request writes nothing. ReadSectors does no such
         ' check; the shown callers pass multiples of 512.
         If startByte Mod 512 <> 0 OrElse length Mod 512 <> 0 Then

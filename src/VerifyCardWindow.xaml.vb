@@ -83,7 +83,7 @@ Partial Public Class VerifyCardWindow
         ' The button is disabled for free rows by its binding; this also covers a stale row.
         If entry.IsFree Then Return
 
-        Dim displayName = If(String.IsNullOrWhiteSpace(entry.Alias_), entry.OriginalName, entry.Alias_)
+        Dim displayName = entry.ListedName
         Dim answer = GlassMessageDialog.Show(Me,
                          $"Free slot {entry.Slot} (""{displayName}"")?" & vbCrLf & vbCrLf &
                          "Its space becomes available to Convert & Append for a file of the same size or " &
