@@ -53,7 +53,7 @@ Public Class FfmpegService
             ' Rotation comes before crop, so the crop sees the rotated frame. -progress pipe:1
             ' sends progress to stdout, which RunAsync parses. Video is written as big-endian
             ' RGB565.
-            Return $"-v error -i {inArg} -vf ""{rotate}{crop}vflip,scale={tw}:{th}"" -pix_fmt rgb565be -f rawvideo -an -sn {outArg} -progress pipe:1"
+            Return $"-y -v error -i {inArg} -vf ""{rotate}{crop}vflip,scale={tw}:{th}"" -pix_fmt rgb565be -f rawvideo -an -sn {outArg} -progress pipe:1"
         Else
             Dim filterGraph As String
             If job.CropToAspect Then
@@ -94,7 +94,7 @@ Public Class FfmpegService
     Public Async Function GetDurationSecondsAsync(inputFile As String) As Task(Of Double)
         Dim result = Await RunFfprobeAsync("-v error -show_entries format=duration -of default=noprint_wrappers=1:nokey=1", inputFile)
         Dim seconds As Double
-        Return If(Double.TryParse(result, seconds), seconds, 0)
+        Return If(Double.TryParse(result, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, seconds), seconds, 0)
     End Function
 
     ''' <summary>Returns the frame rate of the primary video stream as a plain number (e.g. 24.0, 30.0, 29.97), or 0 if unavailable.</summary>

@@ -307,7 +307,7 @@ Public Class ModernCardIndex
         Dim day = _raw(offset + DayOffset)
         ' OrElse short-circuits, so DaysInMonth only runs once year and month are in range.
         ' All-zero fields give Nothing rather than an exception from the Date constructor.
-        If year < 1 OrElse month < 1 OrElse month > 12 OrElse
+        If year < 1 OrElse year > 9999 OrElse month < 1 OrElse month > 12 OrElse
            day < 1 OrElse day > Date.DaysInMonth(year, month) Then
             Return Nothing
         End If

@@ -16,13 +16,20 @@ Public Module Rgb565HexExporter
         Dim pixelOffset As Integer = BitConverter.ToInt32(fileBytes, PixelOffsetOffset)
         Dim width As Integer = BitConverter.ToInt32(fileBytes, WidthOffset)
         Dim height As Integer = BitConverter.ToInt32(fileBytes, HeightOffset)
+        ' A negative height marks a top-down file. Its rows are read from the last, so the bottom
+        ' row comes first as in a bottom-up file.
+        Dim topDown = height < 0
+        height = Math.Abs(height)
+        ' Each row is padded to a multiple of 4 bytes, so a row 3 pixels wide takes 8.
+        Dim rowStride As Integer = ((width * 2 + 3) \ 4) * 4
         Dim pixelCount As Integer = width * height
 
         Dim builder As New System.Text.StringBuilder(pixelCount * 8)
         Dim valuesOnLine = 0
         For i = 0 To pixelCount - 1
-            ' Pixels are read as one continuous run of 2-byte values in file order.
-            Dim byteIndex As Integer = pixelOffset + i * 2
+            ' Pixels are 2-byte values, read row by row and skipping each row's padding.
+            Dim row = If(topDown, height - 1 - i \ width, i \ width)
+            Dim byteIndex As Integer = pixelOffset + row * rowStride + (i Mod width) * 2
             ' Stops early when the file holds fewer than width × height pixels.
             If byteIndex + 1 >= fileBytes.Length Then
                 Exit For

@@ -84,6 +84,8 @@ Partial Public Class TftPreviewWindow
         _suppressPosTextChanged = False
 
         UpdateLayout(width, height)
+        ' A video with no whole frame keeps the warning that StartVideoPlayback showed.
+        If _videoReader IsNot Nothing AndAlso _videoReader.FrameCount = 0 Then Return
         lblInfo.Text = $"{width} x {height} px on a {_panelWidth} x {_panelHeight} panel"
     End Sub
 

@@ -99,6 +99,10 @@ Public Class CardTests
             Assert.Equal(("RGB", "clip", "intro", 4096UI, 4395UI, 16, 32), (clip.MediaTypeText, clip.ListedName, clip.OriginalName, clip.StartSector, clip.StopSectorInclusive, clip.Width, clip.Height))
             Assert.Equal((153600L, 150L, 29.97, &HCBF43926UI, "CBF43926"), (clip.DataLength, clip.FrameCount, clip.FrameRate, clip.Crc, clip.CrcText))
             Assert.Equal(New Date(2026, 12, 15, 9, 30, 5), clip.WrittenAt.Value)
+            ' A damaged year field, here 65535 on 1 January, lists the slot with no time.
+            Dim damaged = onCard.ToBytes()
+            damaged(31) = 1 : damaged(32) = 1 : damaged(33) = &HFF : damaged(34) = &HFF
+            Assert.Null(ModernCardIndex.FromExistingBytes(damaged).ListEntries()(0).WrittenAt)
             ' The picture has no alias, so the card index lists its original name.
             Assert.Equal(("BMP", "logo"), (entries(1).MediaTypeText, entries(1).ListedName))
             ' Convert & Append goes on after the highest allocated sector.

@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Globalization
 Imports System.IO
 Imports Xunit
 
@@ -173,11 +174,19 @@ Public Class ConversionTests
             Path.Combine(_inputs, "clip.mp4"))
         Assert.Equal((16, 32), Await _ffmpeg.GetDimensionsAsync(clip))
         Assert.Equal(25.0, Await _ffmpeg.GetFrameRateAsync(clip))
+        ' ffprobe prints the duration with a dot, whatever the user's number format is.
+        Dim commaDecimals = CType(CultureInfo.InvariantCulture.Clone(), CultureInfo)
+        commaDecimals.NumberFormat.NumberDecimalSeparator = ","
+        commaDecimals.NumberFormat.NumberGroupSeparator = "."
+        CultureInfo.CurrentCulture = commaDecimals
         Assert.InRange(Await _ffmpeg.GetDurationSecondsAsync(clip), 0.9, 1.1)
 
         Dim job As New ConversionJob() With {.InputPath = clip, .WidthText = "16", .HeightText = "32"}
         Dim output = Await ConvertAsync(job)
         Assert.Equal(25L * 16 * 32 * 2, New FileInfo(output).Length)
+        ' Converting the row again overwrites the earlier output.
+        Dim again = Await _ffmpeg.RunAsync(_ffmpeg.BuildArguments(job, "#000000", 0), 0, Nothing)
+        Assert.True(again.Success, again.ErrorOutput)
 
         ' TFT Preview turns the bottom-up rows upright: red on top.
         Dim reader As New Rgb565VideoReader(output, 16, 32)
@@ -208,5 +217,26 @@ Public Class ConversionTests
         Assert.Equal(36, lines(1).Split(","c).Length - 1)
         Assert.Equal(80, hex.Split("0x").Length - 1)
         Assert.False(hex.EndsWith(","))
+    End Function
+
+    <Fact>
+    Public Sub ImageToHex_SkipsRowPaddingAndReadsTopDownFiles()
+        ' 3 x 2 pixels, each 6-byte row padded to 8 bytes. A bottom-up file (positive height)
+        ' stores the bottom row first, a top-down one (negative height) the top row.
+        Dim bottomUp = ExportHex(2, {1US, 2US, 3US, 0US, 4US, 5US, 6US, 0US})
+        Assert.Equal("Dim px As Flash16 = 3,2,0x0001,0x0002,0x0003,0x0004,0x0005,0x0006", bottomUp)
+        Assert.Equal(bottomUp, ExportHex(-2, {4US, 5US, 6US, 0US, 1US, 2US, 3US, 0US}))
+    End Sub
+
+    ''' <summary>A BMP 3 pixels wide; the exporter reads only its pixel offset, width and height.</summary>
+    Private Function ExportHex(height As Integer, words As UShort()) As String
+        Dim bmp(54 + words.Length * 2 - 1) As Byte
+        BitConverter.TryWriteBytes(bmp.AsSpan(10), 54)
+        BitConverter.TryWriteBytes(bmp.AsSpan(18), 3)
+        BitConverter.TryWriteBytes(bmp.AsSpan(22), height)
+        Buffer.BlockCopy(words, 0, bmp, 54, words.Length * 2)
+        Dim bmpPath = Path.Combine(_inputs, $"px{height}.bmp")
+        File.WriteAllBytes(bmpPath, bmp)
+        Return Rgb565HexExporter.ExportBmpToFlash16(bmpPath, "px", bmpPath & ".txt")
     End Function
 End Class
