@@ -380,13 +380,13 @@ Partial Public Class MainWindow
             End If
             sb.AppendLine($"{entries.Count} file(s) recorded:")
             For Each e In entries
-                ' Item2 is the first sector and Item3 the exclusive end, hence the - 1 for
-                ' display. Item4 is shown in KB.
-                sb.AppendLine($"  #{e.Item1}: sectors {e.Item2}-{e.Item3 - 1L}  ({e.Item4 / 1024.0:F1} KB)")
+                ' EndSectorExclusive is the exclusive end, hence the - 1 for display. SizeBytes is
+                ' shown in KB.
+                sb.AppendLine($"  #{e.Index}: sectors {e.StartSector}-{e.EndSectorExclusive - 1L}  ({e.SizeBytes / 1024.0:F1} KB)")
             Next
-            ' Item3 is an exclusive end sector, so the last file's end times 512 is the byte count
-            ' from sector 0, index included.
-            Dim usedBytes = entries.Last().Item3 * 512L
+            ' EndSectorExclusive is an exclusive end sector, so the last file's end times 512 is the
+            ' byte count from sector 0, index included.
+            Dim usedBytes = entries.Last().EndSectorExclusive * 512L
             sb.AppendLine()
             sb.AppendLine($"Used: {usedBytes / 1073741824.0:F4} GB of {totalBytes / 1073741824.0:F4} GB")
             sb.AppendLine()
@@ -518,11 +518,11 @@ Partial Public Class MainWindow
             Dim dims = Await _ffmpeg.GetDimensionsAsync(job.InputPath)
             ' A failed probe (a size of 0 or less) leaves the boxes empty, so
             ' ApplyDefaultSizeIfEmpty fills them.
-            If dims.Item1 > 0 AndAlso dims.Item2 > 0 Then
-                job.NativeWidth = dims.Item1
-                job.NativeHeight = dims.Item2
-                job.WidthText = dims.Item1.ToString()
-                job.HeightText = dims.Item2.ToString()
+            If dims.Width > 0 AndAlso dims.Height > 0 Then
+                job.NativeWidth = dims.Width
+                job.NativeHeight = dims.Height
+                job.WidthText = dims.Width.ToString()
+                job.HeightText = dims.Height.ToString()
             End If
         End If
     End Function
@@ -573,15 +573,15 @@ Partial Public Class MainWindow
         job.IsBusy = False
 
         ' Success needs both ffmpeg's result and an output file on disk.
-        If result.Item1 AndAlso File.Exists(job.OutputPath) Then
+        If result.Success AndAlso File.Exists(job.OutputPath) Then
             job.IsDone = True
             job.StatusText = "Converted"
             Return True
         Else
             job.IsDone = False
-            job.StatusText = If(result.Item1,
+            job.StatusText = If(result.Success,
                                 "Failed - ffmpeg reported success but wrote no output file.",
-                                "Failed: " & result.Item2)
+                                "Failed: " & result.ErrorOutput)
             Return False
         End If
     End Function
@@ -807,9 +807,9 @@ Partial Public Class MainWindow
                     End If
                     index = SdCardFileIndex.FromExistingBytes(header)
                     Dim scan = index.ScanForAppend()
-                    fileCount = scan.Item1
+                    fileCount = scan.FileCount
                     ' ScanForAppend gives a sector number; appendAt is a byte offset.
-                    appendAt = scan.Item2 * 512L
+                    appendAt = scan.NextStartSector * 512L
                 Else
                     index = SdCardFileIndex.CreateEmpty()
                     fileCount = 0
@@ -963,15 +963,15 @@ Partial Public Class MainWindow
                 ' Only occupied entries seed the name sets, so aliases and names held by freed
                 ' slots can be given out again.
                 For Each ent In existingEntries.Where(Function(x) Not x.IsFree)
-                    usedAliases.Add(ent.Alias_)
+                    usedAliases.Add(ent.Alias)
                     usedOriginalNames.Add(ent.OriginalName)
                 Next
 
                 Dim scan = index.ScanForAppend()
                 ' nextHdr is the next unused header slot. nextSector is counted in sectors, not
                 ' bytes.
-                Dim nextHdr As Integer = scan.Item1
-                Dim nextSector As Long = scan.Item2
+                Dim nextHdr As Integer = scan.SlotCount
+                Dim nextSector As Long = scan.NextFreeSector
 
                 Dim freeSlots = existingEntries.Where(Function(x) x.IsFree).ToList()
                 Dim freeSlotSectors As Long = freeSlots.Sum(Function(x) x.CapacitySectors)
@@ -1020,8 +1020,8 @@ Partial Public Class MainWindow
                         ' including when the very first row fails.
                         If filesWritten = 0 Then Return True
                         Dim tableWrite = index.WriteTo(writer)
-                        If Not tableWrite.Item1 Then
-                            GlassMessageDialog.Show(Me, $"Failed writing the file table: {tableWrite.Item2}", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                        If Not tableWrite.Success Then
+                            GlassMessageDialog.Show(Me, $"Failed writing the file table: {tableWrite.ErrorText}", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                             Return False
                         End If
                         Return True

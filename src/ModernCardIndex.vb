@@ -169,7 +169,7 @@ Public Class ModernCardIndex
             .AllocatedStopSector = allocatedStop,
             .Width = ReadUInt16BigEndian(offset + WidthOffset),
             .Height = ReadUInt16BigEndian(offset + HeightOffset),
-            .Alias_ = ReadFixedString(offset + AliasFieldOffset, AliasFieldSize),
+            .Alias = ReadFixedString(offset + AliasFieldOffset, AliasFieldSize),
             .OriginalName = ReadFixedString(offset + NameFieldOffset, NameFieldSize),
             .WrittenAt = ReadTimestamp(offset),
             .DataLength = ReadUInt32BigEndian(offset + DataLengthOffset),
@@ -180,7 +180,7 @@ Public Class ModernCardIndex
     End Function
 
     ''' <summary>Next free slot and the sector an appended file should start on.</summary>
-    Public Function ScanForAppend() As (SlotCount As Integer, NextSectorUsed As Long)
+    Public Function ScanForAppend() As (SlotCount As Integer, NextFreeSector As Long)
         Dim entries = ListEntries()
         If entries.Count = 0 Then
             ' With no entries, the first file starts right after the table.
@@ -372,14 +372,14 @@ Public Class ModernCardIndex
     ''' </summary>
     Public Shared Function MakeUnique(rawText As String, maxChars As Integer,
                                       used As HashSet(Of String)) As String
-        Dim unnullized = If(rawText, String.Empty)
-        If unnullized.Length <= maxChars AndAlso Not used.Contains(unnullized) Then
-            used.Add(unnullized)
-            Return unnullized
+        Dim text = If(rawText, String.Empty)
+        If text.Length <= maxChars AndAlso Not used.Contains(text) Then
+            used.Add(text)
+            Return text
         End If
-        Dim stem = If(unnullized.Length > maxChars - 4,
-                      unnullized.Substring(0, Math.Max(maxChars - 4, 0)),
-                      unnullized)
+        Dim stem = If(text.Length > maxChars - 4,
+                      text.Substring(0, Math.Max(maxChars - 4, 0)),
+                      text)
         For suffix = 1 To 9999
             Dim candidate = stem & suffix.ToString("0000")
             If Not used.Contains(candidate) Then
@@ -401,7 +401,7 @@ Public Class ModernCardIndex
         Public Property AllocatedStopSector As UInteger
         Public Property Width As Integer
         Public Property Height As Integer
-        Public Property Alias_ As String
+        Public Property [Alias] As String
         Public Property OriginalName As String
         Public Property WrittenAt As Date?
         Public Property DataLength As Long
@@ -486,7 +486,7 @@ Public Class ModernCardIndex
         ''' <summary>The name the card index lists: the alias, or the original name where the alias is blank.</summary>
         Public ReadOnly Property ListedName As String
             Get
-                Return If(String.IsNullOrWhiteSpace(Alias_), OriginalName, Alias_)
+                Return If(String.IsNullOrWhiteSpace([Alias]), OriginalName, [Alias])
             End Get
         End Property
 

@@ -37,9 +37,9 @@ Public Class SdCardFileIndex
     ''' (0 if the card is empty) and the end sector of the last file
     ''' (or FirstDataSector if empty).
     ''' </summary>
-    Public Function ScanForAppend() As (LastFileNumber As Integer, ConfigureFromSector As Long)
-        Dim lastFileNumber = 0
-        Dim configureFrom As Long = FirstDataSector
+    Public Function ScanForAppend() As (FileCount As Integer, NextStartSector As Long)
+        Dim fileCount = 0
+        Dim nextStartSector As Long = FirstDataSector
 
         For i = 0 To IndexByteSize \ 4 - 1
             ' BitConverter reads in the machine's byte order.
@@ -47,11 +47,11 @@ Public Class SdCardFileIndex
             ' Zero marks the end of the list, so a real file can never end at sector 0. Fields
             ' after the first zero are ignored.
             If endSector = 0 Then Exit For
-            configureFrom = endSector
-            lastFileNumber += 1
+            nextStartSector = endSector
+            fileCount += 1
         Next
 
-        Return (lastFileNumber, configureFrom)
+        Return (fileCount, nextStartSector)
     End Function
 
     ''' <summary>Records the end sector of a newly written file into its slot

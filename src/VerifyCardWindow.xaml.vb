@@ -63,7 +63,7 @@ Partial Public Class VerifyCardWindow
     Private Function FreeSlotOnCard(driveLetter As String, entry As ModernCardIndex.Entry) As (Ok As Boolean, Message As String)
         Using writer As New RawDiskWriter()
             Dim openResult = writer.Open(driveLetter)
-            If Not openResult.Item1 Then Return (False, openResult.Item2)
+            If Not openResult.Ok Then Return (False, openResult.ErrorText)
 
             Return ModernCardIndex.MarkSlotFree(writer, entry.Slot, entry.StartSector)
         End Using
@@ -263,7 +263,7 @@ Partial Public Class VerifyCardWindow
 
         Using writer As New RawDiskWriter()
             Dim openResult = writer.Open(driveLetter)
-            If Not openResult.Item1 Then Return (False, Nothing, openResult.Item2, 0)
+            If Not openResult.Ok Then Return (False, Nothing, openResult.ErrorText, 0)
 
             Dim remainingData = entry.DownloadLength
             Dim remainingCapacity = entry.SizeBytes

@@ -143,7 +143,7 @@ Public Class CardTests
         index.SetEntry(0, ModernCardIndex.MediaTypeRgb, 4096, 4096, 4096, 1, 1, -5, 5_000_000_000L, 1000.0, 0, Date.Now, longName, Nothing)
         Dim entry = index.GetEntry(0)
         Assert.Equal((0L, CLng(UInteger.MaxValue), 655.35), (entry.DataLength, entry.FrameCount, entry.FrameRate))
-        Assert.Equal((New String("n"c, 39), ""), (entry.Alias_, entry.OriginalName))
+        Assert.Equal((New String("n"c, 39), ""), (entry.Alias, entry.OriginalName))
         index.SetEntry(0, ModernCardIndex.MediaTypeRgb, 4096, 4096, 4096, 1, 1, 0, -1, -2.5, 0, Date.Now, "", "")
         Assert.Equal((0L, 0.0, ""), (index.GetEntry(0).FrameCount, index.GetEntry(0).FrameRate, index.GetEntry(0).FrameRateText))
         Assert.Throws(Of OverflowException)(Sub() index.SetEntry(0, 0, -1, 0, 0, 1, 1, 0, 0, 0, 0, Date.Now, "", ""))
