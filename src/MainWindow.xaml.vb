@@ -116,21 +116,21 @@ Partial Public Class MainWindow
             ' Only the first-byte values 128, 0, 1 and 64 are accepted. 128 passes on its own; the
             ' other three also need bytes 1 to 4 to pass the range check.
             Select Case header(0)
-                Case 128 : Return (True, String.Empty)
-                Case 0, 1, 64
-                    ' Bytes 1 to 4 are combined with byte 1 as the most significant, eg: 00 00 10
-                    ' 00 gives 4096. The result must be at least 4096 and below the card's sector
-                    ' count.
-                    Dim capLE = CUInt(header(1)) << 24 Or CUInt(header(2)) << 16 Or CUInt(header(3)) << 8 Or header(4)
-                    If capLE >= 4096UI AndAlso CLng(capLE) < totalSectors Then Return (True, String.Empty)
+                Case ModernCardIndex.EmptyMediaType : Return (True, String.Empty)
+                Case ModernCardIndex.MediaTypeBmp, ModernCardIndex.MediaTypeRgb, ModernCardIndex.FreeMediaType
+                    ' Bytes 1 to 4 are the first slot's start sector, with byte 1 as the most
+                    ' significant, eg: 00 00 10 00 gives 4096. The result must be at least 4096 and
+                    ' below the card's sector count.
+                    Dim firstStartSector = CUInt(header(1)) << 24 Or CUInt(header(2)) << 16 Or CUInt(header(3)) << 8 Or header(4)
+                    If firstStartSector >= ModernCardIndex.FirstDataSector AndAlso firstStartSector < totalSectors Then Return (True, String.Empty)
             End Select
             Return (False, "This card already has data that doesn't look like the current Modern mode format - it may have been written in Legacy mode, by an earlier build using the older 96-byte table, or by something else entirely. Use Format RAW to erase it, then Convert & Write again in Modern mode.")
         Else
-            ' Legacy headers start with the file count as a little-endian int32.
-            Dim fileCount = BitConverter.ToInt32(header, 0)
+            ' Legacy headers start with the first file's end sector as a little-endian int32.
+            Dim firstEndSector = BitConverter.ToInt32(header, 0)
             ' The first int32 must be at least 8 and below the card's sector count. Anything else
             ' is rejected, including a negative value.
-            If fileCount >= 8 AndAlso fileCount < totalSectors Then Return (True, String.Empty)
+            If firstEndSector >= SdCardFileIndex.FirstDataSector AndAlso firstEndSector < totalSectors Then Return (True, String.Empty)
             Return (False, "This card already has data that doesn't look like Legacy mode's format - it may have been written in Modern mode (or something else entirely). Use Format RAW to erase it, then Convert & Write again in Legacy mode.")
         End If
     End Function
@@ -367,7 +367,7 @@ Partial Public Class MainWindow
 
             Dim totalBytes = writer.GetSizeBytes()
             ' This is the same 4096-byte span that the Legacy batch writes its index to.
-            Dim header = writer.ReadSectors(0, 4096)
+            Dim header = writer.ReadSectors(0, SdCardFileIndex.IndexByteSize)
             If header Is Nothing Then Return (False, "Could not read the sector index from the card.")
             Dim entries = SdCardFileIndex.FromExistingBytes(header).ListEntries()
 
@@ -410,7 +410,7 @@ Partial Public Class MainWindow
     ' through `progress`), rather than one giant allocation or one call per sector.
     Private Function EraseAllSectors(writer As RawDiskWriter, totalBytes As Long, progress As IProgress(Of Double)) As (Ok As Boolean, ErrorText As String)
         Dim chunkBytes = 4L * 1024 * 1024
-        Dim zeroChunk(0 To 4194303) As Byte
+        Dim zeroChunk(chunkBytes - 1) As Byte
         Dim offset As Long = 0
         Do While offset < totalBytes
             Dim remaining = totalBytes - offset
@@ -421,7 +421,7 @@ Partial Public Class MainWindow
             If toWrite = 0 Then Exit Do
             ' The 4 MB zero buffer is shared by every full chunk. Only a shorter final chunk gets
             ' its own array.
-            Dim chunk = If(toWrite = 4194304, zeroChunk, New Byte(toWrite - 1) {})
+            Dim chunk = If(toWrite = chunkBytes, zeroChunk, New Byte(toWrite - 1) {})
             Dim result = writer.WriteSectors(offset, chunk, toWrite)
             If Not result.Ok Then Return (False, result.ErrorText)
             offset += toWrite
@@ -800,7 +800,7 @@ Partial Public Class MainWindow
                 Dim fileCount As Integer
                 Dim appendAt As Long
                 If append Then
-                    Dim header = writer.ReadSectors(0, 4096)
+                    Dim header = writer.ReadSectors(0, SdCardFileIndex.IndexByteSize)
                     If header Is Nothing Then
                         GlassMessageDialog.Show(Me, "Could not read the existing sector index from the card.", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                         Return
@@ -814,7 +814,7 @@ Partial Public Class MainWindow
                     index = SdCardFileIndex.CreateEmpty()
                     fileCount = 0
                     ' A fresh card starts its data right after the 4096-byte index, at sector 8.
-                    appendAt = 4096L
+                    appendAt = SdCardFileIndex.IndexByteSize
                 End If
 
                 ' Totals the estimated size of every row so the batch can be
@@ -886,7 +886,7 @@ Partial Public Class MainWindow
                 ' The index is written only after every row has succeeded. An earlier Return
                 ' leaves the previous index on the card, so rows written in that run are not
                 ' listed in it.
-                Dim indexWrite = writer.WriteSectors(0, index.ToBytes(), 4096)
+                Dim indexWrite = writer.WriteSectors(0, index.ToBytes(), SdCardFileIndex.IndexByteSize)
                 If Not indexWrite.Ok Then
                     GlassMessageDialog.Show(Me, $"Failed writing the sector index: {indexWrite.ErrorText}", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                     Return
@@ -999,9 +999,9 @@ Partial Public Class MainWindow
                 ' Assumes every freed slot takes one row. Rows beyond that need new slots, and the
                 ' total can't pass 16384. The loop still checks nextHdr for each row that finds no
                 ' reusable slot.
-                If nextHdr + Math.Max(rows.Count - freeSlots.Count, 0) > 16384 Then
+                If nextHdr + Math.Max(rows.Count - freeSlots.Count, 0) > ModernCardIndex.MaxEntries Then
                     GlassMessageDialog.Show(Me,
-                        $"This card's file table holds {16384} slots; {nextHdr} are already used " &
+                        $"This card's file table holds {ModernCardIndex.MaxEntries} slots; {nextHdr} are already used " &
                         $"({freeSlots.Count} of them free for reuse) and this batch has {rows.Count} files.",
                         "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                     Return
@@ -1064,7 +1064,7 @@ Partial Public Class MainWindow
                         allocatedStopSector = slot.AllocatedStopSector
                         reused = True
                     Else
-                        If nextHdr >= 16384 Then
+                        If nextHdr >= ModernCardIndex.MaxEntries Then
                             failBatch($"No free slot is large enough for ""{job.FileNameOnly}"" and the file table is full.")
                             Return
                         End If
@@ -1092,12 +1092,12 @@ Partial Public Class MainWindow
                     job.TryGetWidth(width)
                     job.TryGetHeight(height)
                     Dim stopSector = startSector + neededSectors - 1L
-                    Dim kindCode = If(job.Kind = MediaKind.Video, 1, 0)
+                    Dim kindCode = If(job.Kind = MediaKind.Video, ModernCardIndex.MediaTypeRgb, ModernCardIndex.MediaTypeBmp)
                     ' The report lines below use entryAlias and originalName, not the grid's alias
                     ' text.
-                    Dim entryAlias = ModernCardIndex.MakeUnique(job.AliasText, 39, usedAliases)
+                    Dim entryAlias = ModernCardIndex.MakeUnique(job.AliasText, ModernCardIndex.AliasMaxChars, usedAliases)
                     Dim baseName = Path.GetFileNameWithoutExtension(job.InputPath)
-                    Dim originalName = ModernCardIndex.MakeUnique(baseName, 39, usedOriginalNames)
+                    Dim originalName = ModernCardIndex.MakeUnique(baseName, ModernCardIndex.NameMaxChars, usedOriginalNames)
                     Dim frameCount As Long = 0
                     Dim frameRate As Double = 0
                     If job.Kind = MediaKind.Video AndAlso width > 0 AndAlso height > 0 Then

@@ -37,7 +37,7 @@ Partial Public Class VerifyCardWindow
         Dim files = _entries.Count - freeSlots
         ' Freed slots stay in the index, so they still count toward the used total here.
         lblSummary.Text = $"Drive {_driveLetter}: - {files} file(s), {freeSlots} free slot(s) for reuse, " &
-                          $"{_entries.Count} of {16384} slots used."
+                          $"{_entries.Count} of {ModernCardIndex.MaxEntries} slots used."
     End Sub
 
     ' Walks up the visual tree from an element, falling back to the logical tree for
@@ -111,7 +111,7 @@ Partial Public Class VerifyCardWindow
             If index >= 0 Then
                 ' The changed entry is written back into its list position, so the grid sees it.
                 Dim freed = entry
-                freed.MediaType = 64
+                freed.MediaType = ModernCardIndex.FreeMediaType
                 _entries(index) = freed
             End If
 
@@ -211,7 +211,7 @@ Partial Public Class VerifyCardWindow
 
             ' Raw video needs its frame size to be played back; each preview opens in a new
             ' window owned by this one.
-            If entry.MediaType = MediaKind.Video Then
+            If entry.MediaType = ModernCardIndex.MediaTypeRgb Then
                 ' Only video needs a frame size. Pictures go to the player without this check.
                 If entry.Width <= 0 OrElse entry.Height <= 0 Then
                     lblStatus.Text &= " This entry has no valid frame size recorded, so it can't be played back."
@@ -250,8 +250,8 @@ Partial Public Class VerifyCardWindow
     ' CRC32 so the caller can compare it with the card's index entry. Runs on the thread
     ' pool via Task.Run, so it opens its own RawDiskWriter handle.
     Private Function DownloadEntry(driveLetter As String, entry As ModernCardIndex.Entry) As (Ok As Boolean, Path As String, Message As String, Crc As UInteger)
-        ' Any kind other than Video, Unknown included, is saved as .bmp.
-        Dim extension = If(entry.MediaType = MediaKind.Video, ".rgb", ".bmp")
+        ' Any type other than RGB is saved as .bmp.
+        Dim extension = If(entry.MediaType = ModernCardIndex.MediaTypeRgb, ".rgb", ".bmp")
         Dim baseName = If(String.IsNullOrWhiteSpace(entry.OriginalName), $"slot{entry.Slot}", entry.OriginalName)
         ' FileMode.Create replaces an existing file, so two entries with the same name overwrite
         ' each other's download.
