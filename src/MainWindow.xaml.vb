@@ -425,7 +425,7 @@ Partial Public Class MainWindow
             Dim result = writer.WriteSectors(offset, chunk, toWrite)
             If Not result.Ok Then Return (False, result.ErrorText)
             offset += toWrite
-            If progress IsNot Nothing Then progress.Report(CDbl(offset) / totalBytes)
+            If progress IsNot Nothing Then progress.Report(offset / totalBytes)
         Loop
         Return (True, String.Empty)
     End Function
@@ -1104,7 +1104,7 @@ Partial Public Class MainWindow
                         ' Each frame is width * height * 2 bytes, eg: at 320 x 240 a frame is
                         ' 153,600 bytes, so 15,360,000 bytes make 100 frames. The integer division
                         ' drops a partial trailing frame.
-                        frameCount = result.FileBytesWritten \ (CLng(width) * CLng(height) * 2L)
+                        frameCount = result.FileBytesWritten \ (CLng(width) * height * 2L)
                         frameRate = Await _ffmpeg.GetFrameRateAsync(job.InputPath)
                     End If
 
@@ -1209,7 +1209,7 @@ Partial Public Class MainWindow
                 End If
                 currentByte += writeLength
                 processedBytes += chunk
-                If progress IsNot Nothing Then progress.Report(CDbl(processedBytes) / fileLen)
+                If progress IsNot Nothing Then progress.Report(processedBytes / fileLen)
             Loop
             Return (True, sectorSpanSize, String.Empty, fileLen, Crc32.Finish(runningCrc))
         End Using

@@ -45,9 +45,9 @@ Public Class Rgb565VideoReader
 
                 ' The top bits are copied into the empty low bits so full scale reaches 255. For
                 ' example, red 31 gives (31 << 3) Or (31 >> 2) = 248 Or 7 = 255.
-                Dim r8 = CByte(CInt((r5 << 3) Or (r5 >> 2)))
-                Dim g8 = CByte(CInt((g6 << 2) Or (g6 >> 4)))
-                Dim b8 = CByte(CInt((b5 << 3) Or (b5 >> 2)))
+                Dim r8 = CByte((r5 << 3) Or (r5 >> 2))
+                Dim g8 = CByte((g6 << 2) Or (g6 >> 4))
+                Dim b8 = CByte((b5 << 3) Or (b5 >> 2))
 
                 Dim o = (dy * FrameWidth + x) * 4
                 bgra(o) = b8
