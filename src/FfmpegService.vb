@@ -169,7 +169,7 @@ Public Class FfmpegService
             proc.StartInfo.CreateNoWindow = True
 
             Dim timeRegex = New Regex("time=(\d{2}:\d{2}:\d{2}\.\d{2})", RegexOptions.Compiled)
-            Dim outputLines As New List(Of String)
+            Dim errorLines As New List(Of String)
 
             AddHandler proc.OutputDataReceived, Sub(sender, e)
                                                     ' With no known duration, no progress is reported at
@@ -184,7 +184,7 @@ Public Class FfmpegService
 
             AddHandler proc.ErrorDataReceived, Sub(sender, e)
                                                    If Not String.IsNullOrEmpty(e.Data) Then
-                                                       outputLines.Add(e.Data)
+                                                       errorLines.Add(e.Data)
                                                    End If
                                                End Sub
 
@@ -193,7 +193,7 @@ Public Class FfmpegService
             proc.BeginErrorReadLine()
 
             ' The parameterless WaitForExit also waits for the redirected streams to finish. This
-            ' means every stderr line is in outputLines before it is read below.
+            ' means every stderr line is in errorLines before it is read below.
             Await Task.Run(Sub() proc.WaitForExit())
 
             proc.CancelOutputRead()
@@ -204,8 +204,8 @@ Public Class FfmpegService
             Else
                 ' Only the last six stderr lines are kept for the message. With no stderr output,
                 ' the exit code is reported instead.
-                Dim tail = Enumerable.Skip(outputLines, Math.Max(0, outputLines.Count - 6))
-                Return (False, If(outputLines.Count > 0, String.Join(Environment.NewLine, tail), $"ffmpeg exited with code {proc.ExitCode}."))
+                Dim tail = errorLines.Skip(Math.Max(0, errorLines.Count - 6))
+                Return (False, If(errorLines.Count > 0, String.Join(Environment.NewLine, tail), $"ffmpeg exited with code {proc.ExitCode}."))
             End If
         End Using
     End Function
