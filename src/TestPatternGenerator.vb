@@ -18,8 +18,8 @@ Public Module TestPatternGenerator
             Using g = Graphics.FromImage(bmp)
                 Dim barColors() As Color = {Color.White, Color.Yellow, Color.Cyan,
                                             Color.Lime, Color.Magenta, Color.Red, Color.Blue}
-                Dim grayColors() As Color = {Color.Blue, Color.Black, Color.Magenta,
-                                             Color.Black, Color.Cyan, Color.Black, Color.White}
+                Dim reverseBarColors() As Color = {Color.Blue, Color.Black, Color.Magenta,
+                                                   Color.Black, Color.Cyan, Color.Black, Color.White}
                 ' barWidth is the width divided by 7, rounded up. At width 320 that is 46, and 7 x
                 ' 46 = 322, so the last bar is clipped by 2 px.
                 Dim barCount = barColors.Length
@@ -29,8 +29,8 @@ Public Module TestPatternGenerator
                 ' Example for height 240: the colour bars take 161 rows, the strip 19, and the
                 ' bottom band starts at row 180 and is 60 rows tall.
                 Dim topBarsHeight = CInt(Math.Round(height * 0.67))            ' ~2/3 for the color bars
-                Dim grayBarsHeight = Math.Max(CInt(Math.Round(height * 0.08)), 1) ' ~8% for the gray bars (min 1)
-                Dim bottomBarsTop = topBarsHeight + grayBarsHeight             ' the bottom bars start here
+                Dim reverseBarsHeight = Math.Max(CInt(Math.Round(height * 0.08)), 1) ' ~8% for the reverse bars (min 1)
+                Dim bottomBarsTop = topBarsHeight + reverseBarsHeight             ' the bottom bars start here
                 Dim bottomBarsHeight = Math.Max(height - bottomBarsTop, 1)    ' the rest of the panel
 
                 For i = 0 To barCount - 1
@@ -38,9 +38,9 @@ Public Module TestPatternGenerator
                     Using b As New SolidBrush(barColors(i))
                         g.FillRectangle(b, i * barWidth, 0, barWidth, topBarsHeight)
                     End Using
-                    ' Gray strip
-                    Using b As New SolidBrush(grayColors(i))
-                        g.FillRectangle(b, i * barWidth, topBarsHeight, barWidth, grayBarsHeight)
+                    ' Reverse strip
+                    Using b As New SolidBrush(reverseBarColors(i))
+                        g.FillRectangle(b, i * barWidth, topBarsHeight, barWidth, reverseBarsHeight)
                     End Using
                 Next
 
@@ -49,7 +49,7 @@ Public Module TestPatternGenerator
                 Dim navy = Color.FromArgb(255, 10, 10, 60)
                 ' At width 320 each navy block is 91 px. The white area then runs from 91 to 229.
                 Dim blockWidth = Math.Max(CInt(Math.Round(CDbl(width) * 2 / 7)), 1)
-                Dim thirdEightWidth = Math.Max(CInt(Math.Round(CDbl(width) / 3 / 3)), 1)
+                Dim nearBlackBlockWidth = Math.Max(CInt(Math.Round(CDbl(width) / 3 / 3)), 1)
 
                 Using b As New SolidBrush(navy)
                     g.FillRectangle(b, 0, bottomBarsTop, blockWidth, bottomBarsHeight)
@@ -62,15 +62,15 @@ Public Module TestPatternGenerator
                 End Using
 
                 ' Three near-black blocks, centered on the middle of the width
-                Dim blocksStart = (width \ 2) - CInt(Math.Round(1.5 * thirdEightWidth))
+                Dim blocksStart = (width \ 2) - CInt(Math.Round(1.5 * nearBlackBlockWidth))
                 ' Each block is width / 9 wide and the three are centred as a group. At width 320
                 ' a block is 36 px, the group starts at 160 - 54 = 106 and ends at 214. Left to
                 ' right the grey levels are 5, 0 and 20.
                 Dim intensities() As Integer = {5, 0, 20}
                 For i As Integer = 0 To 2
                     Using b As New SolidBrush(Color.FromArgb(255, intensities(i), intensities(i), intensities(i)))
-                        g.FillRectangle(b, blocksStart + i * thirdEightWidth, bottomBarsTop,
-                                        thirdEightWidth, bottomBarsHeight)
+                        g.FillRectangle(b, blocksStart + i * nearBlackBlockWidth, bottomBarsTop,
+                                        nearBlackBlockWidth, bottomBarsHeight)
                     End Using
                 Next
             End Using
@@ -110,8 +110,8 @@ Public Module TestPatternGenerator
                 Using pen As New Pen(Color.Black, Math.Max(CSng(Math.Min(width, height)) / 200.0F, 2.0F))
                     ' The pen is 1/200 of the shorter side, and never thinner than 2 px.
                     g.DrawEllipse(pen, circleRect)
-                    g.DrawLine(pen, width \ 2, circleTop, width \ 2, (circleTop + circleDiameter))
-                    g.DrawLine(pen, circleLeft, (mainBodyHeight \ 2), (circleLeft + circleDiameter), (mainBodyHeight \ 2))
+                    g.DrawLine(pen, width \ 2, circleTop, width \ 2, circleTop + circleDiameter)
+                    g.DrawLine(pen, circleLeft, mainBodyHeight \ 2, circleLeft + circleDiameter, mainBodyHeight \ 2)
                 End Using
 
                 ' Colored squares above, right of, below and left of the circle.
@@ -124,10 +124,10 @@ Public Module TestPatternGenerator
 
                 ' Each marker is clamped so it stays inside the image, or inside the main body for
                 ' the bottom marker, when the circle nearly fills the space.
-                DrawCornerMarker(g, Color.Red, centerX - cornerHalf, Math.Max((circleTop - cornerMargin - cornerSize), 0), cornerSize) ' top
-                DrawCornerMarker(g, Color.Lime, Math.Min((circleLeft + circleDiameter + cornerMargin), (width - cornerSize)), (centerY - cornerHalf), cornerSize) ' right
-                DrawCornerMarker(g, Color.FromArgb(255, 40, 90, 220), centerX - cornerHalf, Math.Min((circleTop + circleDiameter + cornerMargin), (mainBodyHeight - cornerSize)), cornerSize) ' bottom
-                DrawCornerMarker(g, Color.Yellow, Math.Max((circleLeft - cornerMargin - cornerSize), 0), (centerY - cornerHalf), cornerSize) ' left
+                DrawCornerMarker(g, Color.Red, centerX - cornerHalf, Math.Max(circleTop - cornerMargin - cornerSize, 0), cornerSize) ' top
+                DrawCornerMarker(g, Color.Lime, Math.Min(circleLeft + circleDiameter + cornerMargin, width - cornerSize), centerY - cornerHalf, cornerSize) ' right
+                DrawCornerMarker(g, Color.FromArgb(255, 40, 90, 220), centerX - cornerHalf, Math.Min(circleTop + circleDiameter + cornerMargin, mainBodyHeight - cornerSize), cornerSize) ' bottom
+                DrawCornerMarker(g, Color.Yellow, Math.Max(circleLeft - cornerMargin - cornerSize, 0), centerY - cornerHalf, cornerSize) ' left
 
                 ' 8-step gray scale across the full width, in the bottom strip
                 Dim stepGap = Math.Max(CInt(Math.Round(width * 0.01)), 1)
@@ -136,12 +136,12 @@ Public Module TestPatternGenerator
                 ' 320.
                 Dim stepWidth = Math.Max(CInt(Math.Round((width - stepGap * 9) / 8.0)), 1)
                 For i As Integer = 0 To 7
-                    ' 36.428571... is 255 / 7, so step 0 is black and step 7 is 255.
-                    Dim v As Integer = CInt(Math.Round((i) * 36.428571428571431))
-                    Dim stepX = CInt(stepGap + i * (stepWidth + stepGap))
+                    ' Step 0 is black and step 7 is 255.
+                    Dim v As Integer = CInt(Math.Round(i * 255 / 7))
+                    Dim stepX = stepGap + i * (stepWidth + stepGap)
                     Using b As New SolidBrush(Color.FromArgb(255, v, v, v))
                         ' The steps are inset by one gap at the top and bottom of the strip.
-                        g.FillRectangle(b, stepX, (mainBodyHeight + stepGap), stepWidth, Math.Max(grayscaleHeight - 2 * stepGap, 1))
+                        g.FillRectangle(b, stepX, mainBodyHeight + stepGap, stepWidth, Math.Max(grayscaleHeight - 2 * stepGap, 1))
                     End Using
                 Next
             End Using

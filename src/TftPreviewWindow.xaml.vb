@@ -83,7 +83,7 @@ Partial Public Class TftPreviewWindow
         txtPosY.Text = CInt(Math.Round((_panelHeight - height) / 2.0)).ToString()
         _suppressPosTextChanged = False
 
-        UpdateLayout(width, height)
+        UpdatePreviewLayout(width, height)
         ' A video with no whole frame keeps the warning that StartVideoPlayback showed.
         If _videoReader IsNot Nothing AndAlso _videoReader.FrameCount = 0 Then Return
         lblInfo.Text = $"{width} x {height} px on a {_panelWidth} x {_panelHeight} panel"
@@ -155,7 +155,7 @@ Partial Public Class TftPreviewWindow
         _videoBitmap = Nothing
     End Sub
 
-    Private Sub UpdateLayout(imageWidth As Integer, imageHeight As Integer)
+    Private Sub UpdatePreviewLayout(imageWidth As Integer, imageHeight As Integer)
         Dim posX = ParseOrDefault(txtPosX.Text, 0)
         Dim posY = ParseOrDefault(txtPosY.Text, 0)
 
@@ -223,7 +223,7 @@ Partial Public Class TftPreviewWindow
         job.TryGetHeight(height)
         If width <= 0 Then width = 1
         If height <= 0 Then height = 1
-        UpdateLayout(width, height)
+        UpdatePreviewLayout(width, height)
     End Sub
 
     Private Sub UpdateNavButtons()

@@ -11,7 +11,7 @@ Partial Public Class VerifyCardWindow
 
     ' True while a card read or write runs on a worker thread; guards against starting
     ' a second one at the same time.
-    Private _isDownloading As Boolean
+    Private _isCardBusy As Boolean
 
     Public Sub New()
         InitializeComponent()
@@ -74,7 +74,7 @@ Partial Public Class VerifyCardWindow
     Private Async Sub FreeSlot_Click(sender As Object, e As RoutedEventArgs)
         ' The grid is also disabled while busy; this catches a click already queued before that
         ' took effect.
-        If _isDownloading Then Return
+        If _isCardBusy Then Return
 
         Dim button = TryCast(sender, Button)
         If button?.DataContext Is Nothing OrElse Not TypeOf button.DataContext Is ModernCardIndex.Entry Then Return
@@ -94,7 +94,7 @@ Partial Public Class VerifyCardWindow
 
         ' One flag covers both freeing and previewing, so neither can start while the other is
         ' running.
-        _isDownloading = True
+        _isCardBusy = True
         EntriesGrid.IsEnabled = False
         lblStatus.Text = $"Freeing slot {entry.Slot}..."
 
@@ -122,7 +122,7 @@ Partial Public Class VerifyCardWindow
             lblStatus.Text = $"Slot {entry.Slot} is now free ({entry.CapacitySectors * 512L / 1024.0:F1} KB) and will be reused by the next Convert & Append that fits."
         Finally
             ' Runs on every exit, including the early return after a failed write.
-            _isDownloading = False
+            _isCardBusy = False
             EntriesGrid.IsEnabled = True
         End Try
     End Sub
@@ -161,14 +161,14 @@ Partial Public Class VerifyCardWindow
     ' ffplay is checked up front so a missing ffplay.exe fails before the card read
     ' starts. The download runs on the thread pool via Task.Run.
     Private Async Function PreviewEntryAsync(entry As ModernCardIndex.Entry) As Task
-        If _isDownloading Then Return
+        If _isCardBusy Then Return
 
         If Not AppPaths.FfplayExists Then
             lblStatus.Text = "ffplay.exe was not found next to the application - it needs to sit alongside ffmpeg.exe/ffprobe.exe."
             Return
         End If
 
-        _isDownloading = True
+        _isCardBusy = True
         EntriesGrid.IsEnabled = False
         lblStatus.Text = $"Downloading ""{entry.OriginalName}""..."
 
@@ -228,7 +228,7 @@ Partial Public Class VerifyCardWindow
                 previewWindow.LoadAndPlay(result.Path, False, entry.Width, entry.Height)
             End If
         Finally
-            _isDownloading = False
+            _isCardBusy = False
             EntriesGrid.IsEnabled = True
         End Try
     End Function
